@@ -9,7 +9,7 @@ namespace BelraLio
     [ComImport()]
     [Guid("1CF8638D-DBE5-47B3-9C84-4AB68B77FA9B")]
     [TypeIdentifier()]
-    public interface IAPI
+    public partial interface IAPI
     {
 
         /// <summary>

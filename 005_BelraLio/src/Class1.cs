@@ -9,34 +9,8 @@ namespace BelraLio
     /// This is an embedded interop type. The Guid, and every DispId below, must match the
     /// component's type library, because calls are routed by DispId rather than by member name.
     /// </summary>
-    [ComImport, TypeIdentifier, Guid("1CF8638D-DBE5-47B3-9C84-4AB68B77FA9B")]
-    public interface IAPI
+    public partial interface IAPI
     {
-        /// <summary>
-        /// InternalCall together with ComImport means the runtime supplies the body by forwarding
-        /// each call to the COM object. No managed implementation exists.
-        /// </summary>
-        [MethodImpl(MethodImplOptions.InternalCall), DispId(53)]
-        void AppRegister([In, MarshalAs(UnmanagedType.BStr)] string regString = "");
-        /// <summary>
-        /// The pointer is declared as int, so it holds only 32-bit addresses. This keeps the
-        /// interface tied to 32-bit processes.
-        /// </summary>
-        [MethodImpl(MethodImplOptions.InternalCall), DispId(0x37)]
-        void FreeString([In] int lpString);
-        /// <summary>
-        /// IndexerName only renames the indexer for non-C# callers. C# code still reads it as
-        /// api[ptr], which goes through DispId 0x38.
-        /// </summary>
-        [IndexerName("ConvertStringToBSTR"), DispId(0x38)]
-        string this[[In] int lpString]
-        {
-            [MethodImpl(MethodImplOptions.InternalCall), DispId(0x38)]
-            [return: MarshalAs(UnmanagedType.BStr)]
-            get;
-        }
-        [MethodImpl(MethodImplOptions.InternalCall), DispId(58)]
-        void AppUnregister();
         /// <summary>
         /// These get_ methods with SpecialName are parameterized COM property getters. C# cannot
         /// declare such properties, so they appear as methods but still dispatch as property gets
@@ -48,8 +22,6 @@ namespace BelraLio
         int get_AddStringTableItem([In] int hStringTable, [In, MarshalAs(UnmanagedType.BStr)] string StrItem);
         [MethodImpl(MethodImplOptions.InternalCall), DispId(0x51)]
         void FreeStringTable([In] int hStringTable);
-        [MethodImpl(MethodImplOptions.InternalCall), DispId(0x71), SpecialName]
-        int get_ProbeMemoryStatus([In] int InfoType);
         [MethodImpl(MethodImplOptions.InternalCall), SpecialName, DispId(0x26)]
         [return: MarshalAs(UnmanagedType.BStr)]
         string get_InputComboBox([In] int hWndParent, [In, MarshalAs(UnmanagedType.BStr)] string Title, [In] int DataType, [In] int x = -1, [In] int y = -1);
@@ -89,13 +61,6 @@ namespace BelraLio
     /// The scope and type name in TypeIdentifier must equal the event interface's identity. Type
     /// equivalence across assemblies relies on them.
     /// </summary>
-    [TypeIdentifier("4fcd2b75-f177-4edc-a004-4273dcafc679", "BelraLio._IAPIEvents_AppEventHelpEventHandler")]
-    [return: MarshalAs(UnmanagedType.BStr)]
-    public delegate string _IAPIEvents_AppEventHelpEventHandler();
-
-    [TypeIdentifier("4fcd2b75-f177-4edc-a004-4273dcafc679", "BelraLio._IAPIEvents_onAppEventEventHandler")]
-    public delegate void _IAPIEvents_onAppEventEventHandler([In] int EventID);
-
     [TypeIdentifier("4fcd2b75-f177-4edc-a004-4273dcafc679", "BelraLio._IAPIEvents_onServerDocDataEventHandler")]
     public delegate int _IAPIEvents_onServerDocDataEventHandler([In] int DataRows, [In] int RowCount, [In] int DataSize);
 
