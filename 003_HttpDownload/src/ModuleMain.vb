@@ -16,6 +16,40 @@ Module ModuleMain
     Public WithEvents GarlaRexMain As API
 
     ''' <summary>
+    ''' Downloads the URL given as first argument to the local file given as second argument.
+    ''' </summary>
+    Sub Main()
+        Dim n As Long
+        Dim args = GetCommandLine(n)
+        If n < 2 Then
+            Console.WriteLine(VERSION_BOTH)
+            Console.WriteLine("Usage: HttpDownload <http or ftp URL> <local file name>")
+            Exit Sub
+        End If
+        localFilename = args(2)
+        verbose = 1
+        fso = CreateObject("Scripting.FileSystemObject")
+        GarlaRexMain = CreateObject(GARLAREX_API)
+
+        Dim url = ""
+        For Each c In AnsiToHtml(args(1))
+            url = url & If(AscW(c) > 127, "%" & Hex(AscW(c)), CStr(c))
+        Next
+        Dim isFtp = LCase(Left(url, 4)) = "ftp:"
+        GarlaRexMain.SetConsoleTitle(If(isFtp, VERSION_FTP, VERSION_HTTP))
+
+        Dim request = Net.WebRequest.Create(url)
+        request.Method = If(isFtp, Net.WebRequestMethods.Ftp.GetFileSize, "HEAD")
+        Using response = request.GetResponse()
+            ftpFileSize = response.ContentLength
+        End Using
+
+        ' The progress task: its local storage is the polling interval in ms.
+        GarlaRexMain.get_AddTask(GarlaRexMain.CreateTaskQueueObject(1), 500)
+        Call New Net.WebClient().DownloadFile(url, localFilename)
+    End Sub
+
+    ''' <summary>
     ''' Splits Command() into at most MaxArgs arguments at spaces and tabs. For a b c d, n is 3 and
     ''' the arguments are a, b c and d.
     ''' </summary>
