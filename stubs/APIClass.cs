@@ -6,6 +6,7 @@ namespace BelraLio
     using System;
     using System.Collections.Concurrent;
     using System.Collections.Generic;
+    using System.ComponentModel;
     using System.Diagnostics;
     using System.Globalization;
     using System.IO;
@@ -46,7 +47,11 @@ namespace BelraLio
         {
             Process self = Process.GetCurrentProcess();
             if (CoreAffinity.StartsWith("PRIORITY_HIGH"))
-                self.PriorityClass = ProcessPriorityClass.High;
+            {
+                // Only root may raise a process's priority here; others keep the one they have.
+                try { self.PriorityClass = ProcessPriorityClass.High; }
+                catch (Win32Exception) { }
+            }
             else
                 self.ProcessorAffinity = (IntPtr)long.Parse(CoreAffinity);
         }
