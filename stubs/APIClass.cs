@@ -53,8 +53,16 @@ namespace BelraLio
                 catch (Win32Exception) { }
             }
             else
-                self.ProcessorAffinity = (IntPtr)long.Parse(CoreAffinity);
+            {
+                // Linux keeps the mask per thread (new threads take their creator's): set it on each.
+                ulong mask = ulong.Parse(CoreAffinity);
+                foreach (string thread in Directory.GetDirectories("/proc/self/task"))
+                    sched_setaffinity(int.Parse(Path.GetFileName(thread)), (IntPtr)sizeof(ulong), ref mask);
+            }
         }
+
+        [DllImport("libc")]
+        static extern int sched_setaffinity(int pid, IntPtr cpusetsize, ref ulong mask);
 
         /// <summary>Starts nbWorkerThread background workers on a new queue; returns its handle.</summary>
         [IndexerName("CreateTaskQueueObject")]
