@@ -65,6 +65,7 @@ Module ModuleMain
 
                 FileSystemObject.GetFile(File)
 
+                sf.Close()
                 sf = FileSystemObject.OpenTextFile(File, 1, False)
                 entete = sf.ReadLine()
 

@@ -1,4 +1,5 @@
 Imports System.IO
+Imports System.Threading
 Imports Mono.Data.Sqlite
 Imports Xunit
 
@@ -46,6 +47,28 @@ Public Class CSVToSQLiteTests
         Assert.DoesNotContain("Done", Run("CSVToSQLite.exe", "", csv))
         Assert.DoesNotContain("Done", Run("CSVToSQLite.exe", "", ""))
         Assert.False(File.Exists(csv & ".sqlite"))
+    End Sub
+
+    <Fact>
+    Public Sub LeavesTheFileClosedOnceItsHeaderIsRead()
+        Dim csv = Path.Combine(NewTempFolder(), "open.csv")
+        File.WriteAllLines(csv, {"a;b", "1;2"})
+        Dim start As New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "CSVToSQLite.exe") & """") With {
+            .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True}
+        Using program = Process.Start(start)
+            program.StandardInput.WriteLine(csv)
+            program.StandardInput.Close()
+            ' The database is created after the header's stream is closed and seconds before the rows are read.
+            Do Until File.Exists(csv & ".sqlite")
+                Thread.Sleep(100)
+            Loop
+            Dim find As New ProcessStartInfo("find", "/proc/" & program.Id & "/fd -lname """ & csv & """") With {
+                .UseShellExecute = False, .RedirectStandardOutput = True}
+            Using openFiles = Process.Start(find)
+                Assert.Equal("", openFiles.StandardOutput.ReadToEnd())
+            End Using
+            Assert.Contains("Done", program.StandardOutput.ReadToEnd())
+        End Using
     End Sub
 
 End Class
