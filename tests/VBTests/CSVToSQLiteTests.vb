@@ -53,11 +53,7 @@ Public Class CSVToSQLiteTests
     Public Sub LeavesTheFileClosedOnceItsHeaderIsRead()
         Dim csv = Path.Combine(NewTempFolder(), "open.csv")
         File.WriteAllLines(csv, {"a;b", "1;2"})
-        Dim start As New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "CSVToSQLite.exe") & """") With {
-            .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True}
-        Using program = Process.Start(start)
-            program.StandardInput.WriteLine(csv)
-            program.StandardInput.Close()
+        Using program = Start("CSVToSQLite.exe", "", csv)
             ' The database is created after the header's stream is closed and seconds before the rows are read.
             Do Until File.Exists(csv & ".sqlite")
                 Thread.Sleep(100)
