@@ -55,7 +55,7 @@ Public Class CSVToSQLiteTests
         File.WriteAllLines(csv, {"a;b", "1;2"})
         Using program = Start("CSVToSQLite.exe", "", csv)
             ' The database is created after the header's stream is closed and seconds before the rows are read.
-            Do Until File.Exists(csv & ".sqlite")
+            Do Until File.Exists(csv & ".sqlite") OrElse program.HasExited
                 Thread.Sleep(100)
             Loop
             Dim find As New ProcessStartInfo("find", "/proc/" & program.Id & "/fd -lname """ & csv & """") With {
