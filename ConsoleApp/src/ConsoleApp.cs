@@ -21,8 +21,7 @@ namespace ConsoleApp
         [MTAThread]
         static void Main(string[] args)
         {
-            ThreadStart line = ThreadStart;
-            Thread useless_thread = new Thread(line);
+            Thread useless_thread = new Thread(ThreadStart);
 
             // The thread must be MTA, like Main, so its COM calls share the multithreaded
             // apartment and no cross-apartment marshalling is needed.
@@ -76,8 +75,7 @@ namespace ConsoleApp
         {
             string tasks_stats = "Tasks execution counter:\n";
 
-            // The bound of 7 must match the length of task_exec_counter.
-            for (int i = 0; i < 7; i++)
+            for (int i = 0; i < Program.task_exec_counter.Length; i++)
             {
                 tasks_stats += " .TaskID " + (i + 1) + " executed " + Program.task_exec_counter[i] + " times\n";
             }
@@ -171,7 +169,7 @@ namespace ConsoleApp
                 // Encrypts the pinned buffer in place through its raw address as a 32-bit int, so
                 // the buffer must stay pinned until this call returns and the address must fit in
                 // an int.
-                this.garlaRex.EncryptString((int)objTaskParams.ptrChars, objTaskParams.sizeOfChars, objTaskParams.pointer as string);
+                this.garlaRex.EncryptString((int)objTaskParams.ptrChars, objTaskParams.sizeOfChars, objTaskParams.pointer);
                 // Zeroing the size makes later runs of the same task skip encryption, so the data
                 // is encrypted once, not once per run.
                 objTaskParams.sizeOfChars = 0; // Avoid second entry

@@ -24,7 +24,7 @@ namespace ConsoleApp
 
             int hTaskQueue = garlaRex[4]; //CreateTaskQueueObject with 4 worker threads
 
-            for (int id = 1; id <= 7; id++)
+            for (int id = 1; id <= task_exec_counter.Length; id++)
             {
                 byte[] chars = Encoding.Default.GetBytes(DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss.fff"));
                 TaskParams objTaskParams = new TaskParams();
