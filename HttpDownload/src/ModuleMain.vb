@@ -32,7 +32,7 @@ Module ModuleMain
         GarlaRexMain = CreateObject(GARLAREX_API)
 
         Dim url = ""
-        For Each c In AnsiToHtml(args(1))
+        For Each c In AnsiToUtf8(args(1))
             url = url & If(AscW(c) > 127, "%" & Hex(AscW(c)), CStr(c))
         Next
         Dim isFtp = LCase(Left(url, 4)) = "ftp:"
@@ -50,11 +50,11 @@ Module ModuleMain
     End Sub
 
     ''' <summary>
-    ''' Splits Command() into at most MaxArgs arguments at spaces and tabs. For a b c d, n is 3 and
+    ''' Splits Command() into at most MaxArgs arguments at spaces and tabs. For a "b c" d, n is 3 and
     ''' the arguments are a, b c and d.
     ''' </summary>
     Public Function GetCommandLine(ByRef n As Long, Optional ByVal MaxArgs As Long = 10) As Array
-        Dim DoubleQuotePos As Object
+        Dim DoubleQuoteCount As Object
         Dim c As Object
         Dim i As Object
         ' Slot 0 is never filled. Arguments start at index 1, so after the ReDim the upper bound
@@ -63,34 +63,34 @@ Module ModuleMain
         Dim LoopTimes As Object
         Dim InputString As Object
         Dim ArgCount As Object
-        Dim fHyphenFound As Object
+        Dim fInArgument As Object
         ArgCount = 0
         InputString = Command()
         LoopTimes = Len(InputString)
-        DoubleQuotePos = 0
-        fHyphenFound = False
+        DoubleQuoteCount = 0
+        fInArgument = False
         For i = 1 To LoopTimes
             c = Mid(InputString, i, 1)
             If c = Chr(34) Then
-                DoubleQuotePos = DoubleQuotePos + 1
+                DoubleQuoteCount = DoubleQuoteCount + 1
             End If
             ' Whitespace is kept only while exactly one quote has been seen in the current
             ' argument. A second quote closes the quoted part, and whitespace outside quotes ends
             ' the argument and resets the count.
-            If ((((c <> " ")) And ((c <> vbTab))) Or ((DoubleQuotePos > 0) And (DoubleQuotePos < 2))) Then
-                If Not fHyphenFound Then
+            If ((((c <> " ")) And ((c <> vbTab))) Or ((DoubleQuoteCount > 0) And (DoubleQuoteCount < 2))) Then
+                If Not fInArgument Then
                     ' Once MaxArgs arguments are taken, the rest of the command line is dropped.
                     If (ArgCount = MaxArgs) Then
                         Exit For
                     End If
                     ArgCount = ArgCount + 1
-                    fHyphenFound = True
+                    fInArgument = True
                 End If
                 ' Quote characters are removed from the stored value.
                 Args(ArgCount) = Args(ArgCount) & Replace(c, Chr(34), "")
             Else
-                fHyphenFound = False
-                DoubleQuotePos = 0
+                fInArgument = False
+                DoubleQuoteCount = 0
             End If
 
         Next i
@@ -138,7 +138,7 @@ Module ModuleMain
     ''' <summary>
     ''' Each Latin-1 code becomes 195 followed by code minus 64, so 233 becomes 195 169.
     ''' </summary>
-    Public Function AnsiToHtml(ByVal url) As String
+    Public Function AnsiToUtf8(ByVal url) As String
         Dim newUrl As String
         newUrl = Replace(url, Chr(224), Chr(195) & Chr(160))
         newUrl = Replace(newUrl, Chr(225), Chr(195) & Chr(161))

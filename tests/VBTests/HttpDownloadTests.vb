@@ -54,8 +54,8 @@ Public Class HttpDownloadTests
     End Sub
 
     <Fact>
-    Public Sub AnsiToHtmlWritesAnAccentedLetterAsItsUtf8Bytes()
-        Assert.Equal("caf" & Chr(195) & Chr(169), HttpDownload.ModuleMain.AnsiToHtml("caf" & Chr(233)))
+    Public Sub AnsiToUtf8WritesAnAccentedLetterAsItsUtf8Bytes()
+        Assert.Equal("caf" & Chr(195) & Chr(169), HttpDownload.ModuleMain.AnsiToUtf8("caf" & Chr(233)))
     End Sub
 
 End Class
