@@ -31,7 +31,7 @@ Module ModuleMain
 
         Dim start_tick
 
-        Dim Buffer
+        Dim fileSize
         Dim hSQLite As Long
         Dim line, sQry
         Dim ctr
@@ -44,7 +44,7 @@ Module ModuleMain
         GarlaRex.SetCPUCoreAffinity("PRIORITY_HIGH:0")
 
         'Single file batch parsing
-        If 0 <= 0 Then
+        If batchMode Then
 
             File = GarlaRex.GetOpenDlgFileName("CSV File (*.txt)|*.txt|CSV File (*.csv)|*.csv", "Opening...", 95)
 
@@ -86,21 +86,21 @@ Module ModuleMain
                 hSQLite = GarlaRex.CreateSQLiteDBObject(dbFilename)
 
                 ' build query
-                Dim q1 = Split(entete + separator, separator)
+                Dim headerFields = Split(entete + separator, separator)
 
                 ' The separator appended to the header makes Split return one extra empty item, so
                 ' the loop stops at UBound - 1. For example, "a;b;c" becomes "a;b;c;", which
                 ' splits into 4 items with UBound 3, giving three columns.
-                Dim qc1 = "CREATE TABLE " & dbTable & "(" + QuoteIdentifier(q1(0)) + " Text"
-                For i As Integer = 1 To UBound(q1) - 1
-                    qc1 = qc1 + ", " + QuoteIdentifier(q1(i)) + " Text"
+                Dim createTable = "CREATE TABLE " & dbTable & "(" + QuoteIdentifier(headerFields(0)) + " Text"
+                For i As Integer = 1 To UBound(headerFields) - 1
+                    createTable = createTable + ", " + QuoteIdentifier(headerFields(i)) + " Text"
                 Next
 
                 GarlaRex.Echo("Please, wait a moment...")
                 GarlaRex.CenterWindow(-1)
-                qc1 = qc1 + ");"
+                createTable = createTable + ");"
 
-                GarlaRex.SQLite_execDML(hSQLite, qc1)
+                GarlaRex.SQLite_execDML(hSQLite, createTable)
 
                 Thread.Sleep(3000)
 
@@ -108,8 +108,8 @@ Module ModuleMain
                     Thread.Sleep(1000)
                 Loop
 
-                ' Holds one slot per header field, because UBound(q1) equals the column count.
-                hStringValueTable = GarlaRex.MallocStringTable(UBound(q1))
+                ' Holds one slot per header field, because UBound(headerFields) equals the column count.
+                hStringValueTable = GarlaRex.MallocStringTable(UBound(headerFields))
             Else
                 GarlaRex = Nothing
                 FileSystemObject = Nothing
@@ -127,7 +127,7 @@ Module ModuleMain
                 Exit For
             End If
 
-            Buffer = FileSystemObject.GetFile(File).size
+            fileSize = FileSystemObject.GetFile(File).size
 
             sf = FileSystemObject.OpenTextFile(File, 1, False)
             GarlaRex.Echo("file: " + File)
@@ -147,9 +147,9 @@ Module ModuleMain
 
                 GarlaRex.SetConsoleTitle(VERSION + "Reading line #" & CStr(ctr) + " | Used RAM: " & CStr(GarlaRex.ProbeMemoryStatus(7)) & " KBytes")
 
-                Dim qry = Split(line, separator)
-                For i As Integer = 0 To UBound(qry) - 1
-                    GarlaRex.ReplaceStringTableItemAt(hStringValueTable, qry(i), i)
+                Dim rowFields = Split(line, separator)
+                For i As Integer = 0 To UBound(rowFields) - 1
+                    GarlaRex.ReplaceStringTableItemAt(hStringValueTable, rowFields(i), i)
                 Next
 
                 num = num + 1
@@ -215,9 +215,9 @@ Module ModuleMain
 
         Dim ctr
 
-        Dim binputMax : binputMax = GarlaRex.GetStringTableItemCount(hStringValueTable)
+        Dim itemCount : itemCount = GarlaRex.GetStringTableItemCount(hStringValueTable)
 
-        For ctr = 0 To binputMax - 1
+        For ctr = 0 To itemCount - 1
             GarlaRex.ReplaceStringTableItemAt(hStringValueTable, "", ctr)
         Next
     End Function
